@@ -89,29 +89,29 @@ Namespace Reglas.Calidad
             o.Item = dr.Field(Of Int32)(Entidades.Calidad.ListaControlProductoItem.Columnas.item.ToString)
             o.IdListaControlItem = dr.Field(Of Int32)(Entidades.Calidad.ListaControlProductoItem.Columnas.idListaControlItem.ToString)
             o.NombreListaControlItem = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.nombreListaControlItem.ToString)
-            o.Orden = dr.Field(Of Int32)(Entidades.Calidad.ListaControlProductoItem.Columnas.ordenItem.ToString)
+            o.Orden = dr.Field(Of Int32)(Entidades.Calidad.ListaControlProductoItem.Columnas.Orden.ToString)
             'Produccion
-            Dim ok_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.ok_p.ToString)
-            Dim noOk_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.noOk_p.ToString)
-            Dim obs_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.obs_p.ToString)
-            Dim mat_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.mat_p.ToString)
-            Dim na_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.noAplica_p.ToString)
-            Dim observ_p = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.observ_p.ToString)
-            Dim usuario_p = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.usuario_p.ToString)
-            Dim fechaMod_p = dr.Field(Of Nullable(Of DateTime))(Entidades.Calidad.ListaControlProductoItem.Columnas.fechaMod_p.ToString)
+            Dim ok_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.Ok.ToString)
+            Dim noOk_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.NoOk.ToString)
+            Dim obs_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.Obs.ToString)
+            Dim mat_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.Mat.ToString)
+            Dim na_p = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.NA.ToString)
+            Dim observ_p = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.Observ.ToString)
+            Dim usuario_p = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.Usuario.ToString)
+            Dim fechaMod_p = dr.Field(Of Nullable(Of DateTime))(Entidades.Calidad.ListaControlProductoItem.Columnas.FechaMod.ToString)
             'Calidad
-            Dim ok_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.ok_c.ToString)
-            Dim noOk_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.noOk_c.ToString)
-            Dim obs_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.obs_c.ToString)
-            Dim mat_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.mat_c.ToString)
-            Dim na_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.noAplica_c.ToString)
-            Dim observ_c = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.observ_c.ToString)
-            Dim usuario_c = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.usuario_c.ToString)
-            Dim fechaMod_c = dr.Field(Of Nullable(Of DateTime))(Entidades.Calidad.ListaControlProductoItem.Columnas.fechaMod_c.ToString)
+            Dim ok_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.OkCalidad.ToString)
+            Dim noOk_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.NoOkCalidad.ToString)
+            Dim obs_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.ObsCalidad.ToString)
+            Dim mat_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.MatCalidad.ToString)
+            Dim na_c = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.NACalidad.ToString)
+            Dim observ_c = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.ObservCalidad.ToString)
+            Dim usuario_c = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.UsuarioCalidad.ToString)
+            Dim fechaMod_c = dr.Field(Of Nullable(Of DateTime))(Entidades.Calidad.ListaControlProductoItem.Columnas.FechaModCalidad.ToString)
             ' The soyProduccion column decides which area's columns fill the caller's own fields.
             ' The other area is shown as a single label. Any value other than True gives the
             ' quality side as the caller's own.
-            If dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.soyProduccion.ToString) Then
+            If dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.UsuarioEsProduccion.ToString) Then
                 o.Ok = ok_p
                 o.NoOk = noOk_p
                 o.Obs = obs_p

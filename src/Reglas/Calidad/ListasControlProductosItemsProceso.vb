@@ -147,7 +147,7 @@ Namespace Reglas.Calidad
             o.NoOk = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.noOk.ToString)
             o.Obs = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.obs.ToString)
             o.Mat = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.mat.ToString)
-            o.NA = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.noAplica.ToString)
+            o.NA = dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.NA.ToString)
             o.Observ = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.observ.ToString)
             o.Usuario = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.usuario.ToString)
             o.FechaMod = dr.Field(Of DateTime?)(Entidades.Calidad.ListaControlProductoItemProceso.Columnas.fechaMod.ToString).ToStringFormatoPropio

@@ -2,7 +2,7 @@ Namespace SqlServer.Calidad
     Public Class Auditoria
         Inherits Comunes
 
-        Public Sub New(da As Brivitia.Datos.DataAccess)
+        Public Sub New(da As Eniac.Datos.DataAccess)
             MyBase.New(da)
         End Sub
 

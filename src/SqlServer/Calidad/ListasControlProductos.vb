@@ -6,7 +6,7 @@ Namespace SqlServer.Calidad
     Public Class ListasControlProductos
         Inherits RalraVan.Calidad.SqlServer.Comunes
 
-        Public Sub New(da As Brivitia.Datos.DataAccess)
+        Public Sub New(da As Eniac.Datos.DataAccess)
             MyBase.New(da)
         End Sub
 

@@ -13,7 +13,7 @@ Namespace SqlServer.Calidad
     Public Class ListasControlProductosItemsProceso
         Inherits Comunes
 
-        Public Sub New(ByVal da As Brivitia.Datos.DataAccess)
+        Public Sub New(ByVal da As Eniac.Datos.DataAccess)
             MyBase.New(da)
         End Sub
 
