@@ -6,9 +6,10 @@ Imports Microsoft.Data.Sqlite
 ''' <summary>
 ''' A temporary SQLite database made from src/SqlServer/Esquema.sql, holding product P1 with
 ''' checklists 10 (production only) and 20, product P2, and the users prod (production), cal
-''' (quality) and nadie (neither). CALIDAD_DATOS points at it.
+''' (quality) and nadie (neither). CALIDAD_DATOS points at it. Each test class inherits it, so
+''' every test gets a new database.
 ''' </summary>
-Public Class BaseDatos
+Public MustInherit Class BaseDatos
     Implements IDisposable
 
     Private ReadOnly _archivo As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
@@ -34,6 +35,10 @@ INSERT INTO CalidadListasControlProductosItems VALUES
        ('P1', 10, 1, 100, 1, 1, 0, 0, 0, 0, 'Limpio', 'prod', '2026-12-01T08:00:00', 0, 0, 0, 1, 0, 'Falta material', 'cal', '2026-12-02T09:00:00');")
     End Sub
 
+    Protected Shared Function Token(usuario As String) As Token
+        Return New Token With {.Username = usuario}
+    End Function
+
     Public Sub Ejecutar(sql As String)
         Usar(sql, Function(comando) comando.ExecuteNonQuery())
     End Sub
@@ -53,7 +58,7 @@ INSERT INTO CalidadListasControlProductosItems VALUES
         End Using
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         SqliteConnection.ClearAllPools()
         File.Delete(_archivo)
     End Sub

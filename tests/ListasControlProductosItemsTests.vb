@@ -1,24 +1,14 @@
 Imports RalraVan.Calidad.Reglas.Calidad
 
 Public Class ListasControlProductosItemsTests
-    Implements IDisposable
-
-    Private ReadOnly _bd As New BaseDatos()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _bd.Dispose()
-    End Sub
-
-    Private Shared Function Token(usuario As String) As Token
-        Return New Token With {.Username = usuario}
-    End Function
+    Inherits BaseDatos
 
     Private Shared Function Respuesta(noOk As Boolean, observ As String, fecha As String) As ListaControlProductoItem
         Return New ListaControlProductoItem With {.IdProducto = "P1", .IdListaControl = 10, .Item = 1, .IdListaControlItem = 100, .Orden = 1, .NoOk = noOk, .Observ = observ, .FechaMod = fecha}
     End Function
 
     Private Function Item(columnas As String) As String
-        Return _bd.Valor($"SELECT {columnas} FROM CalidadListasControlProductosItems WHERE IdProducto = 'P1' AND Item = 1")
+        Return Valor($"SELECT {columnas} FROM CalidadListasControlProductosItems WHERE IdProducto = 'P1' AND Item = 1")
     End Function
 
 #Region "Reading"
@@ -47,7 +37,7 @@ Public Class ListasControlProductosItemsTests
     Public Sub TheOtherAreasLabelFollowsTheFlagsInPriorityOrder()
         Dim reglas As New ListasControlProductosItems()
         Dim etiqueta = Function(flags As String)
-                           _bd.Ejecutar($"UPDATE CalidadListasControlProductosItems SET {flags}")
+                           Ejecutar($"UPDATE CalidadListasControlProductosItems SET {flags}")
                            Return reglas.GetUno("P1", 10, 1, Token("cal")).RespuestaOtraArea
                        End Function
 
@@ -76,26 +66,26 @@ Public Class ListasControlProductosItemsTests
         Dim resultado = New ListasControlProductosItems().Insertar(respuestas, Token("prod"))
 
         Assert.Same(respuestas, resultado)
-        Assert.Equal("1|", _bd.Valor("SELECT Procesado || '|' || MensajeProcesado FROM CalidadListasControlProductosItemsProceso"))
+        Assert.Equal("1|", Valor("SELECT Procesado || '|' || MensajeProcesado FROM CalidadListasControlProductosItemsProceso"))
         Assert.Equal("0|1|Sucio|prod", Item("Ok || '|' || NoOk || '|' || Observ || '|' || Usuario"))
         Assert.Equal("0|0|0|1|Falta material", Item("OkCalidad || '|' || NoOkCalidad || '|' || ObsCalidad || '|' || MatCalidad || '|' || ObservCalidad"))
         Assert.Equal("2026-12-10 10:00:00", New ListasControlProductosItems().GetUno("P1", 10, 1, Token("prod")).FechaMod)
-        Assert.Equal("I|prod|0|1|Sucio", _bd.Valor("SELECT OperacionAuditoria || '|' || UsuarioAuditoria || '|' || Ok || '|' || NoOk || '|' || Observ FROM AuditoriaCalidadListasControlProductosItems"))
+        Assert.Equal("I|prod|0|1|Sucio", Valor("SELECT OperacionAuditoria || '|' || UsuarioAuditoria || '|' || Ok || '|' || NoOk || '|' || Observ FROM AuditoriaCalidadListasControlProductosItems"))
     End Sub
 
     <Fact>
     Public Sub QualitysAnswerGoesToTheQualityColumnsAndTheAuditParsesTheQueuedOtherAnswer()
         ' Another writer of the queue sent production's answer with the row; Insertar processes
         ' every pending row.
-        _bd.Ejecutar("INSERT INTO CalidadListasControlProductosItemsProceso (IdProducto, IdListaControl, Item, OrdenItem, IdListaControlItem, Ok, NoOk, Obs, Mat, NA, Observ, Orden, Usuario, FechaMod, SoyCalidad, SoyProduccion, RespuestaOtraArea, ObservOtraArea, UsuarioOtraArea, FechaModOtraArea, Procesado, MensajeProcesado)
+        Ejecutar("INSERT INTO CalidadListasControlProductosItemsProceso (IdProducto, IdListaControl, Item, OrdenItem, IdListaControlItem, Ok, NoOk, Obs, Mat, NA, Observ, Orden, Usuario, FechaMod, SoyCalidad, SoyProduccion, RespuestaOtraArea, ObservOtraArea, UsuarioOtraArea, FechaModOtraArea, Procesado, MensajeProcesado)
                       VALUES ('P1', 10, 1, 1, 100, 0, 0, 1, 0, 0, 'Revisar', 1, 'cal', '2026-12-10T10:00:00', 1, 0, 'Observado', 'Limpio', 'prod', '2026-12-01T08:00:00', 0, '')")
 
         Call New ListasControlProductosItems().Insertar(New List(Of ListaControlProductoItem), Token("cal"))
 
         Assert.Equal("0|1|Revisar|cal", Item("MatCalidad || '|' || ObsCalidad || '|' || ObservCalidad || '|' || UsuarioCalidad"))
         Assert.Equal("1|0|Limpio", Item("Ok || '|' || Obs || '|' || Observ"))
-        Assert.Equal("0|1|0|Limpio|prod|2026-12-01T08:00:00|1|Revisar", _bd.Valor("SELECT Ok || '|' || Obs || '|' || NoOk || '|' || Observ || '|' || Usuario || '|' || FechaMod || '|' || ObsCalidad || '|' || ObservCalidad FROM AuditoriaCalidadListasControlProductosItems"))
-        Assert.Equal("1", _bd.Valor("SELECT Procesado FROM CalidadListasControlProductosItemsProceso"))
+        Assert.Equal("0|1|0|Limpio|prod|2026-12-01T08:00:00|1|Revisar", Valor("SELECT Ok || '|' || Obs || '|' || NoOk || '|' || Observ || '|' || Usuario || '|' || FechaMod || '|' || ObsCalidad || '|' || ObservCalidad FROM AuditoriaCalidadListasControlProductosItems"))
+        Assert.Equal("1", Valor("SELECT Procesado FROM CalidadListasControlProductosItemsProceso"))
     End Sub
 
     <Fact>
@@ -103,7 +93,7 @@ Public Class ListasControlProductosItemsTests
         Call New ListasControlProductosItems().Insertar(New List(Of ListaControlProductoItem) From {Respuesta(True, "Viejo", "2026-11-30 08:00:00")}, Token("prod"))
 
         Assert.Equal("1|0|Limpio", Item("Ok || '|' || NoOk || '|' || Observ"))
-        Assert.Equal("1", _bd.Valor("SELECT Procesado FROM CalidadListasControlProductosItemsProceso"))
+        Assert.Equal("1", Valor("SELECT Procesado FROM CalidadListasControlProductosItemsProceso"))
     End Sub
 
     <Fact>
@@ -113,7 +103,7 @@ Public Class ListasControlProductosItemsTests
 
         Call New ListasControlProductosItems().Insertar(New List(Of ListaControlProductoItem) From {faltante}, Token("prod"))
 
-        Assert.Equal("0|No se pudo encontrar el Item 7 de la lista de control 10 para el producto P1", _bd.Valor("SELECT Procesado || '|' || MensajeProcesado FROM CalidadListasControlProductosItemsProceso"))
+        Assert.Equal("0|No se pudo encontrar el Item 7 de la lista de control 10 para el producto P1", Valor("SELECT Procesado || '|' || MensajeProcesado FROM CalidadListasControlProductosItemsProceso"))
     End Sub
 
     <Fact>
@@ -122,7 +112,7 @@ Public Class ListasControlProductosItemsTests
 
         Assert.ThrowsAny(Of FormatException)(Function() New ListasControlProductosItems().Insertar(respuestas, Token("prod")))
 
-        Assert.Equal("0", _bd.Valor("SELECT COUNT(*) FROM CalidadListasControlProductosItemsProceso"))
+        Assert.Equal("0", Valor("SELECT COUNT(*) FROM CalidadListasControlProductosItemsProceso"))
         Assert.Equal("Limpio", Item("Observ"))
     End Sub
 

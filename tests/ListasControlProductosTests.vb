@@ -1,24 +1,14 @@
 Imports RalraVan.Calidad.Reglas.Calidad
 
 Public Class ListasControlProductosTests
-    Implements IDisposable
-
-    Private ReadOnly _bd As New BaseDatos()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _bd.Dispose()
-    End Sub
-
-    Private Shared Function Token(usuario As String) As Token
-        Return New Token With {.Username = usuario}
-    End Function
+    Inherits BaseDatos
 
     Private Shared Function Puntaje(idListaControl As Integer, cincoS As String, comentario As String, fecha As String) As ListaControlProducto
         Return New ListaControlProducto With {.IdProducto = "P1", .IdListaControl = idListaControl, .CincoS = cincoS, .CincoSComentarios = comentario, .CincoSFechaMod = fecha}
     End Function
 
     Private Function Columna(nombre As String, Optional idListaControl As Integer = 10) As String
-        Return _bd.Valor($"SELECT {nombre} FROM CalidadListasControlProductos WHERE IdProducto = 'P1' AND IdListaControl = {idListaControl}")
+        Return Valor($"SELECT {nombre} FROM CalidadListasControlProductos WHERE IdProducto = 'P1' AND IdListaControl = {idListaControl}")
     End Function
 
 #Region "Reading"
@@ -89,13 +79,13 @@ Public Class ListasControlProductosTests
         Dim resultado = New ListasControlProductos().Insertar(puntajes, Token("prod"))
 
         Assert.Same(puntajes, resultado)
-        Assert.Equal("2", _bd.Valor("SELECT COUNT(*) FROM CalidadListasControlProductosProceso WHERE Procesado = 1 AND MensajeProcesado = ''"))
+        Assert.Equal("2", Valor("SELECT COUNT(*) FROM CalidadListasControlProductosProceso WHERE Procesado = 1 AND MensajeProcesado = ''"))
         Assert.Equal({"4", "Mejor", "prod", "2026-12-10T10:00:00"}, {Columna("CincoS"), Columna("CincoSComment"), Columna("CincoSUsr"), Columna("CincoSFecha")})
         Assert.Equal({"2", "Desorden"}, {Columna("CincoS", 20), Columna("CincoSComment", 20)})
         ' Quality's score is left as it was.
         Assert.Equal({"5", "Muy bien"}, {Columna("CincoSC"), Columna("CincoSCommentC")})
-        Assert.Equal("2", _bd.Valor("SELECT COUNT(*) FROM AuditoriaCalidadListasControlProductos WHERE OperacionAuditoria = 'I' AND UsuarioAuditoria = 'prod'"))
-        Assert.Equal("Mejor|Muy bien", _bd.Valor("SELECT CincoSComment || '|' || CincoSCommentC FROM AuditoriaCalidadListasControlProductos WHERE IdListaControl = 10"))
+        Assert.Equal("2", Valor("SELECT COUNT(*) FROM AuditoriaCalidadListasControlProductos WHERE OperacionAuditoria = 'I' AND UsuarioAuditoria = 'prod'"))
+        Assert.Equal("Mejor|Muy bien", Valor("SELECT CincoSComment || '|' || CincoSCommentC FROM AuditoriaCalidadListasControlProductos WHERE IdListaControl = 10"))
     End Sub
 
     <Fact>
@@ -104,15 +94,15 @@ Public Class ListasControlProductosTests
 
         Assert.Equal({"1", "Mal", "cal", "2026-12-10T10:00:00"}, {Columna("CincoSC"), Columna("CincoSCommentC"), Columna("CincoSUsrC"), Columna("CincoSFechaC")})
         Assert.Equal({"3", "Regular"}, {Columna("CincoS"), Columna("CincoSComment")})
-        Assert.Equal("Regular|Mal", _bd.Valor("SELECT CincoSComment || '|' || CincoSCommentC FROM AuditoriaCalidadListasControlProductos"))
+        Assert.Equal("Regular|Mal", Valor("SELECT CincoSComment || '|' || CincoSCommentC FROM AuditoriaCalidadListasControlProductos"))
     End Sub
 
     <Fact>
     Public Sub AnUnchangedScoreIsMarkedProcessedWithoutAudit()
         Call New ListasControlProductos().Insertar(New List(Of ListaControlProducto) From {Puntaje(10, "3", "Regular", "2026-12-10 10:00:00")}, Token("prod"))
 
-        Assert.Equal("1", _bd.Valor("SELECT Procesado FROM CalidadListasControlProductosProceso"))
-        Assert.Equal("0", _bd.Valor("SELECT COUNT(*) FROM AuditoriaCalidadListasControlProductos"))
+        Assert.Equal("1", Valor("SELECT Procesado FROM CalidadListasControlProductosProceso"))
+        Assert.Equal("0", Valor("SELECT COUNT(*) FROM AuditoriaCalidadListasControlProductos"))
         Assert.Equal("2026-12-01T08:00:00", Columna("CincoSFecha"))
     End Sub
 
@@ -121,16 +111,16 @@ Public Class ListasControlProductosTests
         Call New ListasControlProductos().Insertar(New List(Of ListaControlProducto) From {Puntaje(10, "1", "Viejo", "2026-11-30 08:00:00")}, Token("prod"))
 
         Assert.Equal({"3", "Regular"}, {Columna("CincoS"), Columna("CincoSComment")})
-        Assert.Equal("1", _bd.Valor("SELECT Procesado FROM CalidadListasControlProductosProceso"))
-        Assert.Equal("1", _bd.Valor("SELECT COUNT(*) FROM AuditoriaCalidadListasControlProductos"))
+        Assert.Equal("1", Valor("SELECT Procesado FROM CalidadListasControlProductosProceso"))
+        Assert.Equal("1", Valor("SELECT COUNT(*) FROM AuditoriaCalidadListasControlProductos"))
     End Sub
 
     <Fact>
     Public Sub AFailingRowKeepsItsErrorAndDoesNotStopTheOthers()
         Call New ListasControlProductos().Insertar(New List(Of ListaControlProducto) From {Puntaje(99, "4", "No existe", "2026-12-10 09:00:00"), Puntaje(20, "4", "Bien", "2026-12-10 10:00:00")}, Token("prod"))
 
-        Assert.Equal("0|No se pudo encontrar la lista de control 99 para el producto P1", _bd.Valor("SELECT Procesado || '|' || MensajeProcesado FROM CalidadListasControlProductosProceso WHERE IdListaControl = 99"))
-        Assert.Equal("1", _bd.Valor("SELECT Procesado FROM CalidadListasControlProductosProceso WHERE IdListaControl = 20"))
+        Assert.Equal("0|No se pudo encontrar la lista de control 99 para el producto P1", Valor("SELECT Procesado || '|' || MensajeProcesado FROM CalidadListasControlProductosProceso WHERE IdListaControl = 99"))
+        Assert.Equal("1", Valor("SELECT Procesado FROM CalidadListasControlProductosProceso WHERE IdListaControl = 20"))
         Assert.Equal("4", Columna("CincoS", 20))
     End Sub
 
@@ -139,7 +129,7 @@ Public Class ListasControlProductosTests
         Call New ListasControlProductos().Insertar(New List(Of ListaControlProducto) From {Puntaje(20, "4", "Bien", "2026-12-10 10:00:00")}, Token("nadie"))
 
         Assert.Equal({"", ""}, {Columna("CincoS", 20), Columna("CincoSC", 20)})
-        Assert.Equal("1", _bd.Valor("SELECT Procesado FROM CalidadListasControlProductosProceso"))
+        Assert.Equal("1", Valor("SELECT Procesado FROM CalidadListasControlProductosProceso"))
     End Sub
 
     <Fact>
@@ -147,7 +137,7 @@ Public Class ListasControlProductosTests
         Dim ex = Assert.ThrowsAny(Of Exception)(Function() New ListasControlProductos().Insertar(New List(Of ListaControlProducto) From {Puntaje(10, "4", "Bien", "2026-12-10 10:00:00")}, Token("otro")))
 
         Assert.Equal("No se pudo encontrar el usuario otro", ex.Message)
-        Assert.Equal("0", _bd.Valor("SELECT COUNT(*) FROM CalidadListasControlProductosProceso"))
+        Assert.Equal("0", Valor("SELECT COUNT(*) FROM CalidadListasControlProductosProceso"))
     End Sub
 
 #End Region

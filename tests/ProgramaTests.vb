@@ -4,14 +4,13 @@ Imports System.Net.Http.Json
 Imports Microsoft.AspNetCore.Mvc.Testing
 
 Public Class ProgramaTests
-    Implements IDisposable
+    Inherits BaseDatos
 
-    Private ReadOnly _bd As New BaseDatos()
     Private ReadOnly _aplicacion As New WebApplicationFactory(Of Programa)()
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         _aplicacion.Dispose()
-        _bd.Dispose()
+        MyBase.Dispose()
     End Sub
 
     <Fact>
