@@ -128,7 +128,7 @@ Public Class DataAccess
         Select Case tipoDeclarado.Split("("c)(0).Trim().ToUpperInvariant()
             Case "BIT"
                 Return GetType(Boolean)
-            Case "INT", "INTEGER"
+            Case "INT"
                 Return GetType(Integer)
             Case "DATETIME"
                 Return GetType(Date)

@@ -108,7 +108,7 @@ Namespace Reglas.Calidad
             Dim observ_c = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.ObservCalidad.ToString)
             Dim usuario_c = dr.Field(Of String)(Entidades.Calidad.ListaControlProductoItem.Columnas.UsuarioCalidad.ToString)
             Dim fechaMod_c = dr.Field(Of Nullable(Of DateTime))(Entidades.Calidad.ListaControlProductoItem.Columnas.FechaModCalidad.ToString)
-            ' The soyProduccion column decides which area's columns fill the caller's own fields.
+            ' The UsuarioEsProduccion column decides which area's columns fill the caller's own fields.
             ' The other area is shown as a single label. Any value other than True gives the
             ' quality side as the caller's own.
             If dr.Field(Of Boolean)(Entidades.Calidad.ListaControlProductoItem.Columnas.UsuarioEsProduccion.ToString) Then
