@@ -74,6 +74,20 @@ Public Class ListasControlProductosItemsTests
     End Sub
 
     <Fact>
+    Public Sub BothAreasWriteTheirDateInOneFormatWhateverTheCulture()
+        Dim cultura = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("es-AR")
+        Try
+            Call New ListasControlProductosItems().Insertar(New List(Of ListaControlProductoItem) From {Respuesta(True, "Sucio", "2026-12-10 10:00:00")}, Token("prod"))
+            Call New ListasControlProductosItems().Insertar(New List(Of ListaControlProductoItem) From {Respuesta(False, "Bien", "2026-12-11 11:00:00")}, Token("cal"))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = cultura
+        End Try
+
+        Assert.Equal("2026-12-10T10:00:00|2026-12-11T11:00:00", Item("FechaMod || '|' || FechaModCalidad"))
+    End Sub
+
+    <Fact>
     Public Sub QualitysAnswerGoesToTheQualityColumnsAndTheAuditParsesTheQueuedOtherAnswer()
         ' Another writer of the queue sent production's answer with the row; Insertar processes
         ' every pending row.

@@ -88,7 +88,7 @@ Public Class ListasControlProductosItems
 
 
                     .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.Usuario, ListaControlProductoItem.Columnas).ToString, Escapar(usuario))
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.FechaMod, ListaControlProductoItem.Columnas).ToString, fechaMod)
+                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.FechaMod, ListaControlProductoItem.Columnas).ToString, ObtenerFecha(fechaMod, True, False))
                 ElseIf soyCalidad Then
                     .AppendFormatLine("   SET {0} = '{1}'", CType(ListaControlProductoItem.Columnas.OkCalidad, ListaControlProductoItem.Columnas).ToString, ok)
                     .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.NoOkCalidad, ListaControlProductoItem.Columnas).ToString, noOk)
@@ -97,7 +97,7 @@ Public Class ListasControlProductosItems
                     .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.NACalidad, ListaControlProductoItem.Columnas).ToString, nA)
                     .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.ObservCalidad, ListaControlProductoItem.Columnas).ToString, Escapar(observ))
                     .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.UsuarioCalidad, ListaControlProductoItem.Columnas).ToString, Escapar(usuario))
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.FechaModCalidad, ListaControlProductoItem.Columnas).ToString, fechaMod)
+                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.FechaModCalidad, ListaControlProductoItem.Columnas).ToString, ObtenerFecha(fechaMod, True, False))
                 End If
                 .AppendFormatLine(" WHERE {0} = '{1}'", CType(ListaControlProductoItem.Columnas.IdProducto, ListaControlProductoItem.Columnas).ToString, Escapar(idProducto))
                 .AppendFormatLine("   AND {0} =  {1} ", CType(ListaControlProductoItem.Columnas.IdListaControl, ListaControlProductoItem.Columnas).ToString, idListaControl)
