@@ -98,6 +98,17 @@ Public Class ListasControlProductosTests
     End Sub
 
     <Fact>
+    Public Sub TheAuditKeepsTheScoresOwnDateApartFromTheAuditDate()
+        Dim auditoria As New SqlServer.Calidad.Auditoria(New Eniac.Datos.DataAccess())
+
+        auditoria.AuditoriaListasControlProductos_I(#2026-12-16 10:00#, Entidades.Comunes.OperacionesAuditorias.Insert, "prod", "P1", 10, "4", "Bien", "prod", #2026-12-10 09:00#, True)
+        auditoria.AuditoriaListasControlProductos_I(#2026-12-16 10:00#, Entidades.Comunes.OperacionesAuditorias.Insert, "cal", "P1", 20, "4", "Bien", "cal", #2026-12-11 09:00#, False)
+
+        Assert.Equal("2026-12-16T10:00:00|2026-12-10T09:00:00", Valor("SELECT FechaAuditoria || '|' || CincoSFecha FROM AuditoriaCalidadListasControlProductos WHERE IdListaControl = 10"))
+        Assert.Equal("2026-12-11T09:00:00", Valor("SELECT CincoSFechaC FROM AuditoriaCalidadListasControlProductos WHERE IdListaControl = 20"))
+    End Sub
+
+    <Fact>
     Public Sub AnUnchangedScoreIsMarkedProcessedWithoutAudit()
         Call New ListasControlProductos().Insertar(New List(Of ListaControlProducto) From {Puntaje(10, "3", "Regular", "2026-12-10 10:00:00")}, Token("prod"))
 

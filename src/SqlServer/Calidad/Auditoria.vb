@@ -122,7 +122,7 @@ Namespace SqlServer.Calidad
                     .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoS))
                     .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoSComment))
                     .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoSUsr))
-                    .AppendFormatLine("           ,'{0}'", ObtenerFecha(fechaAuditoria, True, False))
+                    .AppendFormatLine("           ,'{0}'", ObtenerFecha(cincoSFecha, True, False))
                     .AppendFormatLine("           ,CincoSC")
                     .AppendFormatLine("           ,CincoSCommentC")
                     .AppendFormatLine("           ,CincoSUsrC")
@@ -136,7 +136,7 @@ Namespace SqlServer.Calidad
                     .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoS))
                     .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoSComment))
                     .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoSUsr))
-                    .AppendFormatLine("           ,'{0}'", ObtenerFecha(fechaAuditoria, True, False))
+                    .AppendFormatLine("           ,'{0}'", ObtenerFecha(cincoSFecha, True, False))
 
                 End If
                 .AppendFormatLine("           ,Aplica")
