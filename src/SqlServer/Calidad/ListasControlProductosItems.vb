@@ -77,31 +77,31 @@ Public Class ListasControlProductosItems
             With stb
                 .AppendFormatLine("UPDATE CalidadListasControlProductosItems")
                 If soyProduccion Then
-                    .AppendFormatLine("   SET {0} = '{1}'", CType(ListaControlProductoItem.Columnas.Ok, ListaControlProductoItem.Columnas).ToString, ok)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.NoOk, ListaControlProductoItem.Columnas).ToString, noOk)
+                    .AppendFormatLine("   SET {0} = '{1}'", ListaControlProductoItem.Columnas.Ok.ToString, ok)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.NoOk.ToString, noOk)
 
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.Obs, ListaControlProductoItem.Columnas).ToString, obs)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.Mat, ListaControlProductoItem.Columnas).ToString, mat)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.NA, ListaControlProductoItem.Columnas).ToString, nA)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.Obs.ToString, obs)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.Mat.ToString, mat)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.NA.ToString, nA)
 
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.Observ, ListaControlProductoItem.Columnas).ToString, Escapar(observ))
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.Observ.ToString, Escapar(observ))
 
 
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.Usuario, ListaControlProductoItem.Columnas).ToString, Escapar(usuario))
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.FechaMod, ListaControlProductoItem.Columnas).ToString, ObtenerFecha(fechaMod, True, False))
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.Usuario.ToString, Escapar(usuario))
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.FechaMod.ToString, ObtenerFecha(fechaMod, True, False))
                 ElseIf soyCalidad Then
-                    .AppendFormatLine("   SET {0} = '{1}'", CType(ListaControlProductoItem.Columnas.OkCalidad, ListaControlProductoItem.Columnas).ToString, ok)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.NoOkCalidad, ListaControlProductoItem.Columnas).ToString, noOk)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.ObsCalidad, ListaControlProductoItem.Columnas).ToString, obs)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.MatCalidad, ListaControlProductoItem.Columnas).ToString, mat)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.NACalidad, ListaControlProductoItem.Columnas).ToString, nA)
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.ObservCalidad, ListaControlProductoItem.Columnas).ToString, Escapar(observ))
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.UsuarioCalidad, ListaControlProductoItem.Columnas).ToString, Escapar(usuario))
-                    .AppendFormatLine("      ,{0} = '{1}'", CType(ListaControlProductoItem.Columnas.FechaModCalidad, ListaControlProductoItem.Columnas).ToString, ObtenerFecha(fechaMod, True, False))
+                    .AppendFormatLine("   SET {0} = '{1}'", ListaControlProductoItem.Columnas.OkCalidad.ToString, ok)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.NoOkCalidad.ToString, noOk)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.ObsCalidad.ToString, obs)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.MatCalidad.ToString, mat)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.NACalidad.ToString, nA)
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.ObservCalidad.ToString, Escapar(observ))
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.UsuarioCalidad.ToString, Escapar(usuario))
+                    .AppendFormatLine("      ,{0} = '{1}'", ListaControlProductoItem.Columnas.FechaModCalidad.ToString, ObtenerFecha(fechaMod, True, False))
                 End If
-                .AppendFormatLine(" WHERE {0} = '{1}'", CType(ListaControlProductoItem.Columnas.IdProducto, ListaControlProductoItem.Columnas).ToString, Escapar(idProducto))
-                .AppendFormatLine("   AND {0} =  {1} ", CType(ListaControlProductoItem.Columnas.IdListaControl, ListaControlProductoItem.Columnas).ToString, idListaControl)
-                .AppendFormatLine("   AND {0} =  {1} ", CType(ListaControlProductoItem.Columnas.Item, ListaControlProductoItem.Columnas).ToString, item)
+                .AppendFormatLine(" WHERE {0} = '{1}'", ListaControlProductoItem.Columnas.IdProducto.ToString, Escapar(idProducto))
+                .AppendFormatLine("   AND {0} =  {1} ", ListaControlProductoItem.Columnas.IdListaControl.ToString, idListaControl)
+                .AppendFormatLine("   AND {0} =  {1} ", ListaControlProductoItem.Columnas.Item.ToString, item)
             End With
 
             Return Execute(stb.ToString)
