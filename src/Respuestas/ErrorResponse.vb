@@ -10,7 +10,7 @@ Public Class ErrorResponse
     Public Sub New(codigoError As ErrorResponseList, mensajeError As String)
         ' Keeps only the enum's integer value, so the reply carries no trace of which enum member
         ' produced it.
-        Me.New(Convert.ToInt32(CInt(codigoError)), mensajeError)
+        Me.New(CInt(codigoError), mensajeError)
     End Sub
     Public Sub New(codigoError As Integer, mensajeError As String, excepcion As Exception)
         Me.New(codigoError, mensajeError)
