@@ -1,4 +1,5 @@
 Imports Microsoft.AspNetCore.Builder
+Imports Microsoft.AspNetCore.Http
 Imports Microsoft.AspNetCore.Mvc
 Imports Microsoft.AspNetCore.Mvc.Filters
 Imports Microsoft.Extensions.DependencyInjection
@@ -31,7 +32,7 @@ Public Class FiltroErrores
         If errorToken IsNot Nothing Then
             context.Result = New UnauthorizedObjectResult(New TokenValidationResponse(errorToken))
         Else
-            context.Result = New ObjectResult(New ErrorResponse(500, context.Exception.Message)) With {.StatusCode = 500}
+            context.Result = New ObjectResult(New ErrorResponse(StatusCodes.Status500InternalServerError, context.Exception.Message)) With {.StatusCode = StatusCodes.Status500InternalServerError}
         End If
     End Sub
 
