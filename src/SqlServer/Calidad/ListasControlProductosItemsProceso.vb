@@ -81,8 +81,8 @@ Namespace SqlServer.Calidad
                 .AppendFormatLine("           ,'{0}'", Replace(observ, "'", "''"))
                 .AppendFormatLine("           , {0} ", orden)
                 .AppendFormatLine("           ,'{0}'", Replace(usuario, "'", "''"))
-                ' The date text goes through ToDateTimeFormatoPropio and is then written as a
-                ' quoted literal by ObtenerFecha.
+                ' The date text goes through ToDateTimeFormatoPropio. ObtenerFecha gives a Date
+                ' back unquoted, so the quotes come from the format string.
                 .AppendFormatLine("           ,'{0}'", ObtenerFecha(fechaMod.ToDateTimeFormatoPropio(), True, False))
                 .AppendFormatLine("           , {0} ", GetStringFromBoolean(soyCalidad))
                 .AppendFormatLine("           , {0} ", GetStringFromBoolean(soyProduccion))
