@@ -60,7 +60,7 @@ Public Class ListasControlProductosProceso
             ' The order number is one more than the highest OrdenItem in the whole table, not per
             ' product or list. An empty table gives 1, so after 1 and 2 exist for any product the
             ' next insert gets 3.
-            .AppendFormatLine("           , (SELECT ISNULL(MAX({0}), 0) + 1 FROM CalidadListasControlProductosProceso)", ListaControlProductoItemProceso.Columnas.OrdenItem.ToString)
+            .AppendFormatLine("           , (SELECT ISNULL(MAX({0}), 0) + 1 FROM CalidadListasControlProductosProceso)", ListaControlProductoProceso.Columnas.OrdenItem.ToString)
             .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoS))
             .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoSComment))
             .AppendFormatLine("           ,'{0}'", EscaparTexto(cincoSUsr))
@@ -114,10 +114,10 @@ Public Class ListasControlProductosProceso
             .AppendFormatLine("UPDATE CalidadListasControlProductosProceso")
             ' Only the message is written. Procesado keeps its current value, so a pending record
             ' stays pending.
-            .AppendFormatLine("   SET {0} = '{1}'", ListaControlProductoItemProceso.Columnas.MensajeProcesado.ToString, EscaparTexto(mensajeProcesado))
-            .AppendFormatLine(" WHERE {0} = '{1}'", ListaControlProductoItemProceso.Columnas.IdProducto.ToString, EscaparTexto(idProducto))
-            .AppendFormatLine("   AND {0} =  {1} ", ListaControlProductoItemProceso.Columnas.IdListaControl.ToString, idListaControl)
-            .AppendFormatLine("   AND {0} =  {1} ", ListaControlProductoItemProceso.Columnas.OrdenItem.ToString, ordenItem)
+            .AppendFormatLine("   SET {0} = '{1}'", ListaControlProductoProceso.Columnas.MensajeProcesado.ToString, EscaparTexto(mensajeProcesado))
+            .AppendFormatLine(" WHERE {0} = '{1}'", ListaControlProductoProceso.Columnas.IdProducto.ToString, EscaparTexto(idProducto))
+            .AppendFormatLine("   AND {0} =  {1} ", ListaControlProductoProceso.Columnas.IdListaControl.ToString, idListaControl)
+            .AppendFormatLine("   AND {0} =  {1} ", ListaControlProductoProceso.Columnas.OrdenItem.ToString, ordenItem)
         End With
 
         'Ejecuta Update'
